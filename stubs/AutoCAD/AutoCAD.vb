@@ -6,7 +6,7 @@ Imports System.Reflection
 
 Namespace Runtime
     Public Enum CommandFlags
-        Session = &H200000
+        Session
     End Enum
 
     <AttributeUsage(AttributeTargets.Method)>
@@ -14,11 +14,9 @@ Namespace Runtime
         Inherits Attribute
 
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property Flags As CommandFlags
 
         Public Sub New(globalName As String, flags As CommandFlags)
             Me.GlobalName = globalName
-            Me.Flags = flags
         End Sub
     End Class
 
