@@ -96,19 +96,19 @@ Public Class Commands
 
         keyexists = True
 
-        ' Class, FileTime and FilePinned are copied only when the source slot has them. FilePinned
-        ' is written back as a DWord.
+        ' Class, FileTime and FilePinned move down with their entry; where the source slot has none,
+        ' the slot below loses its own. FilePinned is written back as a DWord.
         Do While oldValue IsNot Nothing
             j += 1
             ed.WriteMessage("setting File" & j - 1 & " to " & oldValue)
             ed.GetString(" press ENTER")
             RaldeRioLoginsKey.SetValue("File" & j - 1, oldValue)
             oldValue = RaldeRioLoginsKey.GetValue("Class" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("Class" & j - 1, oldValue)
+            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("Class" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("Class" & j - 1, False)
             oldValue = RaldeRioLoginsKey.GetValue("FileTime" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FileTime" & j - 1, oldValue)
+            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FileTime" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("FileTime" & j - 1, False)
             oldValue = RaldeRioLoginsKey.GetValue("FilePinned" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord)
+            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord) Else RaldeRioLoginsKey.DeleteValue("FilePinned" & j - 1, False)
 
             oldValue = RaldeRioLoginsKey.GetValue("File" & j + 1)
             ed.WriteMessage("oldVal=" & j + 1 & "=" & oldValue)
@@ -126,11 +126,13 @@ Public Class Commands
             ed.GetString(" press ENTER")
         End Try
         Try
-            RaldeRioLoginsKey.DeleteValue("Class" & j)
-            RaldeRioLoginsKey.DeleteValue("FileTime" & j)
-            RaldeRioLoginsKey.DeleteValue("FilePinned" & j)
+            RaldeRioLoginsKey.DeleteValue("Class" & j, False)
+            RaldeRioLoginsKey.DeleteValue("FileTime" & j, False)
+            RaldeRioLoginsKey.DeleteValue("FilePinned" & j, False)
         Catch
         End Try
+        RaldeRioLoginsKey.Close()
+        ssKey.Close()
         ' This is always True, so every match increments deleted.
         Return keyexists
     End Function

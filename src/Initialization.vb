@@ -93,11 +93,11 @@ Public Class Initialization
             j += 1
             RaldeRioLoginsKey.SetValue("File" & j - 1, oldValue)
             oldValue = RaldeRioLoginsKey.GetValue("Class" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("Class" & j - 1, oldValue)
+            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("Class" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("Class" & j - 1, False)
             oldValue = RaldeRioLoginsKey.GetValue("FileTime" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FileTime" & j - 1, oldValue)
+            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FileTime" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("FileTime" & j - 1, False)
             oldValue = RaldeRioLoginsKey.GetValue("FilePinned" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord)
+            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord) Else RaldeRioLoginsKey.DeleteValue("FilePinned" & j - 1, False)
 
             oldValue = RaldeRioLoginsKey.GetValue("File" & j + 1)
         Loop
@@ -105,13 +105,15 @@ Public Class Initialization
             RaldeRioLoginsKey.DeleteValue("File" & j)
         Catch
         End Try
-        ' DeleteValue throws when the value is missing.
+        ' DeleteValue throws when the value is missing; with False it doesn't, so each of these is tried.
         Try
-            RaldeRioLoginsKey.DeleteValue("Class" & j)
-            RaldeRioLoginsKey.DeleteValue("FileTime" & j)
-            RaldeRioLoginsKey.DeleteValue("FilePinned" & j)
+            RaldeRioLoginsKey.DeleteValue("Class" & j, False)
+            RaldeRioLoginsKey.DeleteValue("FileTime" & j, False)
+            RaldeRioLoginsKey.DeleteValue("FilePinned" & j, False)
         Catch
         End Try
+        RaldeRioLoginsKey.Close()
+        ssKey.Close()
         ' This is always True, so every match counts toward the caller's shift.
         Return keyexists
     End Function

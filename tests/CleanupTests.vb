@@ -16,6 +16,8 @@ Public Class CleanupTests
     Private ReadOnly files As String() = {"C:\Work\House.dwg", "C:\Work\Plan_suresave_1.dwg", "C:\Work\SureSave1.dwg",
                                           "X_SURESAVE_3.DWG", "D:\Temp\X_SURESAVE_2.DWG"}
     Private ReadOnly cleaned As String() = {"File1=C:\Work\House.dwg", "File2=C:\Work\SureSave1.dwg", "File3=X_SURESAVE_3.DWG"}
+    ' The one entry with no Class: it moves down into a safety copy's slot, and stands in every list expected.
+    Private Const withoutClass As String = "C:\Work\SureSave1.dwg"
 
     Public Sub New()
         Console.SetOut(output)
@@ -28,31 +30,31 @@ Public Class CleanupTests
         Console.SetOut(New StreamWriter(Console.OpenStandardOutput()) With {.AutoFlush = True})
     End Sub
 
-    ''' <summary>Puts the switch (Nothing: no SOFTWARE\RaldeRio) and the list, each entry with Class, FileTime and FilePinned.</summary>
+    ''' <summary>Puts the switch (Nothing: no SOFTWARE\RaldeRio) and the list, each entry with Class (but one), FileTime and FilePinned.</summary>
     Private Sub SetUp(onClean As String)
         If onClean IsNot Nothing Then Registry.CurrentUser.CreateSubKey("SOFTWARE\RaldeRio\SureSave").SetValue("OnClean", onClean)
         Dim list = Registry.CurrentUser.CreateSubKey(productKey & "\Recent File List")
         For k = 1 To files.Length
             list.SetValue("File" & k, files(k - 1))
-            list.SetValue("Class" & k, "Class of " & files(k - 1))
+            If files(k - 1) <> withoutClass Then list.SetValue("Class" & k, "Class of " & files(k - 1))
             list.SetValue("FileTime" & k, "Time of " & files(k - 1))
             list.SetValue("FilePinned" & k, files(k - 1).Length, RegistryValueKind.DWord)
         Next
     End Sub
 
-    ''' <summary>Asserts that File1..FileN hold the expected names, each still with its own Class, FileTime and DWord FilePinned.</summary>
+    ''' <summary>Asserts that File1..FileN hold the expected names, each still with its own Class (or none), FileTime and DWord FilePinned.</summary>
     Private Sub AssertList(expected As String())
         Dim list = Registry.CurrentUser.OpenSubKey(productKey & "\Recent File List")
         Dim entries As New List(Of String)
-        For k = 1 To list.GetValueNames().Length \ 4
+        For k = 1 To expected.Length
             Dim file = CStr(list.GetValue("File" & k))
             entries.Add("File" & k & "=" & file)
-            Assert.Equal("Class of " & file, list.GetValue("Class" & k))
+            Assert.Equal(If(file = withoutClass, Nothing, "Class of " & file), list.GetValue("Class" & k))
             Assert.Equal("Time of " & file, list.GetValue("FileTime" & k))
             Assert.Equal(file.Length, list.GetValue("FilePinned" & k))
             Assert.Equal(RegistryValueKind.DWord, list.GetValueKind("FilePinned" & k))
         Next
-        Assert.Equal(expected.Length * 4, list.GetValueNames().Length)
+        Assert.Equal(expected.Length * 4 - 1, list.GetValueNames().Length)
         Assert.Equal(expected, entries)
     End Sub
 
