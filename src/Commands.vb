@@ -26,10 +26,10 @@ Public Class Commands
         Dim bSsOnExit As Boolean = False
         Dim ed As ae.Editor = Core.Application.DocumentManager.MdiActiveDocument.Editor
         Try
-            Dim ssKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\RaldeRio", True)
-            Dim RaldeRioLoginsKey As RegistryKey = ssKey.CreateSubKey("SureSave")
-            bSsOnExit = (RaldeRioLoginsKey.GetValue("OnClean") = "1")
-            ed.WriteMessage("OnClean = " & RaldeRioLoginsKey.GetValue("OnClean"))
+            Dim raldeRioKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\RaldeRio", True)
+            Dim sureSaveKey As RegistryKey = raldeRioKey.CreateSubKey("SureSave")
+            bSsOnExit = (sureSaveKey.GetValue("OnClean") = "1")
+            ed.WriteMessage("OnClean = " & sureSaveKey.GetValue("OnClean"))
             ed.GetString(" press ENTER")
         Catch
             ' Shown when SOFTWARE\RaldeRio is missing: OpenSubKey returns Nothing, so CreateSubKey
@@ -40,8 +40,8 @@ Public Class Commands
         If bSsOnExit = True Then
             ed.WriteMessage("Cleaning up...")
 
-            Dim ssKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
-            Dim RaldeRioLoginsKey As RegistryKey = ssKey.CreateSubKey("Recent File List")
+            Dim productKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
+            Dim recentFilesKey As RegistryKey = productKey.CreateSubKey("Recent File List")
 
             Dim i As Integer = 1
             Dim deleted As Integer = 0
@@ -52,11 +52,11 @@ Public Class Commands
 
             ' The snapshot stops at the first missing File number and keeps the original numbering
             ' for the loop below.
-            Dim oldVal = RaldeRioLoginsKey.GetValue("File" & i)
+            Dim oldVal = recentFilesKey.GetValue("File" & i)
             While oldVal IsNot Nothing
                 dict.Add(i, CStr(oldVal))
                 i += 1 ' count file # till EOF
-                oldVal = RaldeRioLoginsKey.GetValue("File" & i)
+                oldVal = recentFilesKey.GetValue("File" & i)
             End While
 
             For Each kvp In dict
@@ -86,11 +86,11 @@ Public Class Commands
         Dim j = i
         reglink = "HKEY_CURRENT_USER\" & Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.UserRegistryProductRootKey & "\Recent File List"
 
-        Dim ssKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
-        Dim RaldeRioLoginsKey As RegistryKey = ssKey.CreateSubKey("Recent File List")
+        Dim productKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
+        Dim recentFilesKey As RegistryKey = productKey.CreateSubKey("Recent File List")
 
         ' & binds looser than +, so this reads File(i+1). For the last entry the loop is skipped.
-        oldValue = RaldeRioLoginsKey.GetValue("File" & j + 1)
+        oldValue = recentFilesKey.GetValue("File" & j + 1)
         ed.WriteMessage("oldVal0=" & oldValue)
         ed.GetString(" press ENTER")
 
@@ -102,15 +102,15 @@ Public Class Commands
             j += 1
             ed.WriteMessage("setting File" & j - 1 & " to " & oldValue)
             ed.GetString(" press ENTER")
-            RaldeRioLoginsKey.SetValue("File" & j - 1, oldValue)
-            oldValue = RaldeRioLoginsKey.GetValue("Class" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("Class" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("Class" & j - 1, False)
-            oldValue = RaldeRioLoginsKey.GetValue("FileTime" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FileTime" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("FileTime" & j - 1, False)
-            oldValue = RaldeRioLoginsKey.GetValue("FilePinned" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord) Else RaldeRioLoginsKey.DeleteValue("FilePinned" & j - 1, False)
+            recentFilesKey.SetValue("File" & j - 1, oldValue)
+            oldValue = recentFilesKey.GetValue("Class" & j)
+            If oldValue IsNot Nothing Then recentFilesKey.SetValue("Class" & j - 1, oldValue) Else recentFilesKey.DeleteValue("Class" & j - 1, False)
+            oldValue = recentFilesKey.GetValue("FileTime" & j)
+            If oldValue IsNot Nothing Then recentFilesKey.SetValue("FileTime" & j - 1, oldValue) Else recentFilesKey.DeleteValue("FileTime" & j - 1, False)
+            oldValue = recentFilesKey.GetValue("FilePinned" & j)
+            If oldValue IsNot Nothing Then recentFilesKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord) Else recentFilesKey.DeleteValue("FilePinned" & j - 1, False)
 
-            oldValue = RaldeRioLoginsKey.GetValue("File" & j + 1)
+            oldValue = recentFilesKey.GetValue("File" & j + 1)
             ed.WriteMessage("oldVal=" & j + 1 & "=" & oldValue)
             ed.GetString(" press ENTER")
         Loop
@@ -119,20 +119,20 @@ Public Class Commands
         ed.GetString(" press ENTER")
 
         Try
-            RaldeRioLoginsKey.DeleteValue("File" & j)
+            recentFilesKey.DeleteValue("File" & j)
         Catch
             ' Reached when File j is already missing, because DeleteValue throws in that case.
             ed.WriteMessage("delete FAILED! " & j)
             ed.GetString(" press ENTER")
         End Try
         Try
-            RaldeRioLoginsKey.DeleteValue("Class" & j, False)
-            RaldeRioLoginsKey.DeleteValue("FileTime" & j, False)
-            RaldeRioLoginsKey.DeleteValue("FilePinned" & j, False)
+            recentFilesKey.DeleteValue("Class" & j, False)
+            recentFilesKey.DeleteValue("FileTime" & j, False)
+            recentFilesKey.DeleteValue("FilePinned" & j, False)
         Catch
         End Try
-        RaldeRioLoginsKey.Close()
-        ssKey.Close()
+        recentFilesKey.Close()
+        productKey.Close()
         ' This is always True, so every match increments deleted.
         Return keyexists
     End Function

@@ -31,17 +31,17 @@ Public Class Initialization
         Try
             ' If SOFTWARE\RaldeRio is missing, OpenSubKey returns Nothing and CreateSubKey throws,
             ' so the empty Catch leaves cleanup off.
-            Dim ssKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\RaldeRio", True)
-            Dim RaldeRioLoginsKey As RegistryKey = ssKey.CreateSubKey("SureSave")
+            Dim raldeRioKey As RegistryKey = Registry.CurrentUser.OpenSubKey("SOFTWARE\RaldeRio", True)
+            Dim sureSaveKey As RegistryKey = raldeRioKey.CreateSubKey("SureSave")
             ' Only the value "1" turns cleanup on. A missing or other value leaves it off.
-            bSsOnExit = (RaldeRioLoginsKey.GetValue("OnClean") = "1")
+            bSsOnExit = (sureSaveKey.GetValue("OnClean") = "1")
         Catch
         End Try
         If bSsOnExit = True Then
             Console.WriteLine("Cleaning up...")
 
-            Dim ssKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
-            Dim RaldeRioLoginsKey As RegistryKey = ssKey.CreateSubKey("Recent File List")
+            Dim productKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
+            Dim recentFilesKey As RegistryKey = productKey.CreateSubKey("Recent File List")
 
             Dim i As Integer = 1
             Dim deleted As Integer = 0
@@ -50,11 +50,11 @@ Public Class Initialization
 
             ' Take a snapshot of File1, File2 and so on up to the first missing number. Entries
             ' after a gap are never seen.
-            Dim oldVal = RaldeRioLoginsKey.GetValue("File" & i)
+            Dim oldVal = recentFilesKey.GetValue("File" & i)
             While oldVal IsNot Nothing
                 dict.Add(i, CStr(oldVal))
                 i += 1 ' count file # till EOF
-                oldVal = RaldeRioLoginsKey.GetValue("File" & i)
+                oldVal = recentFilesKey.GetValue("File" & i)
             End While
 
             For Each kvp In dict
@@ -80,40 +80,40 @@ Public Class Initialization
         Dim oldValue
         Dim keyexists As Boolean
 
-        Dim ssKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
-        Dim RaldeRioLoginsKey As RegistryKey = ssKey.CreateSubKey("Recent File List")
+        Dim productKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
+        Dim recentFilesKey As RegistryKey = productKey.CreateSubKey("Recent File List")
 
         ' & binds looser than +, so this reads File(i+1). For the last entry the loop is skipped
         ' and slot i itself is deleted.
-        oldValue = RaldeRioLoginsKey.GetValue("File" & j + 1)
+        oldValue = recentFilesKey.GetValue("File" & j + 1)
 
         keyexists = True
 
         Do While oldValue IsNot Nothing
             j += 1
-            RaldeRioLoginsKey.SetValue("File" & j - 1, oldValue)
-            oldValue = RaldeRioLoginsKey.GetValue("Class" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("Class" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("Class" & j - 1, False)
-            oldValue = RaldeRioLoginsKey.GetValue("FileTime" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FileTime" & j - 1, oldValue) Else RaldeRioLoginsKey.DeleteValue("FileTime" & j - 1, False)
-            oldValue = RaldeRioLoginsKey.GetValue("FilePinned" & j)
-            If oldValue IsNot Nothing Then RaldeRioLoginsKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord) Else RaldeRioLoginsKey.DeleteValue("FilePinned" & j - 1, False)
+            recentFilesKey.SetValue("File" & j - 1, oldValue)
+            oldValue = recentFilesKey.GetValue("Class" & j)
+            If oldValue IsNot Nothing Then recentFilesKey.SetValue("Class" & j - 1, oldValue) Else recentFilesKey.DeleteValue("Class" & j - 1, False)
+            oldValue = recentFilesKey.GetValue("FileTime" & j)
+            If oldValue IsNot Nothing Then recentFilesKey.SetValue("FileTime" & j - 1, oldValue) Else recentFilesKey.DeleteValue("FileTime" & j - 1, False)
+            oldValue = recentFilesKey.GetValue("FilePinned" & j)
+            If oldValue IsNot Nothing Then recentFilesKey.SetValue("FilePinned" & j - 1, oldValue, Microsoft.Win32.RegistryValueKind.DWord) Else recentFilesKey.DeleteValue("FilePinned" & j - 1, False)
 
-            oldValue = RaldeRioLoginsKey.GetValue("File" & j + 1)
+            oldValue = recentFilesKey.GetValue("File" & j + 1)
         Loop
         Try
-            RaldeRioLoginsKey.DeleteValue("File" & j)
+            recentFilesKey.DeleteValue("File" & j)
         Catch
         End Try
         ' DeleteValue throws when the value is missing; with False it doesn't, so each of these is tried.
         Try
-            RaldeRioLoginsKey.DeleteValue("Class" & j, False)
-            RaldeRioLoginsKey.DeleteValue("FileTime" & j, False)
-            RaldeRioLoginsKey.DeleteValue("FilePinned" & j, False)
+            recentFilesKey.DeleteValue("Class" & j, False)
+            recentFilesKey.DeleteValue("FileTime" & j, False)
+            recentFilesKey.DeleteValue("FilePinned" & j, False)
         Catch
         End Try
-        RaldeRioLoginsKey.Close()
-        ssKey.Close()
+        recentFilesKey.Close()
+        productKey.Close()
         ' This is always True, so every match counts toward the caller's shift.
         Return keyexists
     End Function
