@@ -78,13 +78,11 @@ Public Class Commands
 
     Function delN(ByVal i) As Boolean
         Dim ed As ae.Editor = Core.Application.DocumentManager.MdiActiveDocument.Editor
-        Dim reglink As String
         Dim oldValue
         Dim keyexists As Boolean
         ed.WriteMessage("Deleting #" & i)
         ed.GetString(" press ENTER")
         Dim j = i
-        reglink = "HKEY_CURRENT_USER\" & Autodesk.AutoCAD.DatabaseServices.HostApplicationServices.Current.UserRegistryProductRootKey & "\Recent File List"
 
         Dim productKey As RegistryKey = Registry.CurrentUser.OpenSubKey(HostApplicationServices.Current.UserRegistryProductRootKey, True)
         Dim recentFilesKey As RegistryKey = productKey.CreateSubKey("Recent File List")
